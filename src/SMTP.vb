@@ -316,7 +316,7 @@ Public Class SMTP
         Dim iPicCount As Integer
         Dim strBgPic As String = String.Empty
         Dim strBgSd As String = String.Empty
-        Dim TMMBody As String = String.Empty
+        Dim TMMBody As String = tmm.Body
         Dim oCol As New Collection
         Try
             ' SSL mode checks the handshake state. Other modes only check the socket, which
@@ -339,7 +339,6 @@ Public Class SMTP
                 ' again through TestLogon. A second failure gives up. iPos2 counts the tries
                 ' here and is reused as a position further down.
                 Do
-                    TMMBody = .Body
                     RaiseEvent Progress(2, "Sending the envelope...")
                     SendData("MAIL FROM: <" & .Sender.Address & ">" & vbCrLf)
                     strSMTPS1 = ReceiveData()
