@@ -75,9 +75,8 @@ Public Module Program
         If options.ContainsKey("--cert") Then
             certificate = X509Certificate2.CreateFromPemFile(options("--cert"), options("--key"))
         End If
-        Dim server As SmtpServer.SmtpServer = CreateServer(New PrintingMessageStore(), port, If(options.ContainsKey("--user"), options("--user"), Nothing),
-            If(options.ContainsKey("--password"), options("--password"), String.Empty), certificate,
-            If(options.ContainsKey("--ssl-port"), CInt(options("--ssl-port")), 0), If(options.ContainsKey("--starttls-port"), CInt(options("--starttls-port")), 0))
+        Dim server As SmtpServer.SmtpServer = CreateServer(New PrintingMessageStore(), port, options.GetValueOrDefault("--user"), options.GetValueOrDefault("--password", String.Empty),
+            certificate, CInt(options.GetValueOrDefault("--ssl-port", "0")), CInt(options.GetValueOrDefault("--starttls-port", "0")))
         Console.WriteLine("Listening on 127.0.0.1:" & port)
         server.StartAsync(CancellationToken.None).Wait()
         Return 0
