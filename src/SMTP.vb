@@ -205,7 +205,7 @@ Public Class SMTP
             If Not Strings.Left(ReceiveData, 1) = "2" Then
                 Return False
             End If
-            If Not SMTPUser.Length > 0 Then
+            If Not SMTPUser.Length > 0 And Protocol <> SecureProtocol.TLS Then
                 SendData("EHLO " & SMTPServer & vbCrLf)
             Else
                 SendData("EHLO " & SMTPServer & vbCrLf)
@@ -221,15 +221,17 @@ Public Class SMTP
                     _sslStream = New SslStream(_tcp.GetStream(), False, AddressOf ValidateServerCertificate)
                     _sslStream.AuthenticateAsClient(SMTPServer)
                     SendData("EHLO " & SMTPServer & vbCrLf)
-                    ReceiveData()
+                    If SMTPUser.Length > 0 Then ReceiveData()
                 End If
-                SendData("AUTH LOGIN" & vbCrLf)
-                strSMTPS1 = ReceiveData()
-                If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then Return False
-                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPUser)) & vbCrLf)
-                strSMTPS1 = ReceiveData()
-                If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then Return False
-                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & vbCrLf)
+                If SMTPUser.Length > 0 Then
+                    SendData("AUTH LOGIN" & vbCrLf)
+                    strSMTPS1 = ReceiveData()
+                    If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then Return False
+                    SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPUser)) & vbCrLf)
+                    strSMTPS1 = ReceiveData()
+                    If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then Return False
+                    SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & vbCrLf)
+                End If
             End If
             strSMTPS1 = ReceiveData()
             If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then Return False
@@ -435,8 +437,8 @@ Public Class SMTP
                 End If
                 If .SendTime.Trim.Length = 0 Then
                     ' Weekday and month names come from TDateTime rather than the current
-                    ' culture, and the time uses the 24-hour clock.
-                    strTemp = strTemp & "Date: " & TDateTime.GetEnglishWeekdayName(Weekday(Now, FirstDayOfWeek.Sunday)) & ", " & Now.Day & " " & TDateTime.GetEnglishMonthName(Month(Now)) & " " & Year(Now) & " " & Format(Now, "HH:mm:ss") & vbCrLf
+                    ' culture, and the time uses the 24-hour clock followed by the local offset.
+                    strTemp = strTemp & "Date: " & TDateTime.GetEnglishWeekdayName(Weekday(Now, FirstDayOfWeek.Sunday)) & ", " & Now.Day & " " & TDateTime.GetEnglishMonthName(Month(Now)) & " " & Year(Now) & " " & Format(Now, "HH:mm:ss") & " " & Format(Now, "zzz").Replace(":", "") & vbCrLf
                 Else
                     strTemp = strTemp & "Date: " & .SendTime & vbCrLf
                 End If
@@ -445,7 +447,7 @@ Public Class SMTP
                     strTemp = "Subject: =?UTF-8?B?" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(.Subject)) & "?=" & vbCrLf
                     SendData(strTemp)
                 End If
-                strTemp = "Message-ID: <9669037@TALMELIX.Net.Mail.SMTP@TALMELIX>" & vbCrLf
+                strTemp = "Message-ID: <" & Guid.NewGuid().ToString("N") & "@TALMELIX.Net.Mail.SMTP@TALMELIX>" & vbCrLf
                 SendData(strTemp)
                 strTemp = "MIME-Version: 1.0" & vbCrLf
                 SendData(strTemp)
@@ -499,6 +501,8 @@ Public Class SMTP
                         strPara = strPara & Mid(.Body, 1, iPos + 2)
                         .Body = Mid(.Body, iPos + 3)
                         iPos = InStr(1, LCase(.Body), "http://", vbBinaryCompare)
+                        If iPos > 0 And iPos < InStr(1, .Body, ">", vbBinaryCompare) Then Continue Do
+                        iPos = InStr(1, LCase(.Body), "https://", vbBinaryCompare)
                         If iPos > 0 And iPos < InStr(1, .Body, ">", vbBinaryCompare) Then Continue Do
                         iPos = InStr(1, .Body, """", vbBinaryCompare)
                         If iPos < 1 Then Exit Do
@@ -578,9 +582,9 @@ Public Class SMTP
                 SendData(strTemp)
                 strTemp = "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf
                 SendData(strTemp)
-                ' The whole body is encoded as one base64 block of its UTF-8 bytes, matching
-                ' the charset and transfer encoding declared above.
-                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(.Body)))
+                ' The whole body is encoded as one base64 block of its UTF-8 bytes, in lines of
+                ' 76 characters, matching the charset and transfer encoding declared above.
+                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(.Body), Base64FormattingOptions.InsertLineBreaks))
                 RaiseEvent Progress(9, "Sending the inner resources...")
                 For iPicCount = 1 To oCol.Count
                     SendData(vbCrLf)
@@ -595,7 +599,7 @@ Public Class SMTP
                     ' Each queued file is read whole into memory. A missing or unreadable file
                     ' throws, and the outer Catch turns that into a False result partway
                     ' through DATA.
-                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(CType(oCol(iPicCount), IO.FileInfo).FullName)))
+                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(CType(oCol(iPicCount), IO.FileInfo).FullName), Base64FormattingOptions.InsertLineBreaks))
                     SendData(vbCrLf)
                 Next
                 RaiseEvent Progress(10, "Sending the background picture...")
@@ -606,7 +610,7 @@ Public Class SMTP
                     SendData("Content-Transfer-Encoding: base64" & vbCrLf)
                     SendData("Content-ID: <TNMSBACKGROUNDPICTURE>" & vbCrLf)
                     SendData(vbCrLf)
-                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(strBgPic)))
+                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(strBgPic), Base64FormattingOptions.InsertLineBreaks))
                     SendData(vbCrLf)
                 End If
                 RaiseEvent Progress(11, "Sending the backgroud sound...")
@@ -617,7 +621,7 @@ Public Class SMTP
                     SendData("Content-Transfer-Encoding: base64" & vbCrLf)
                     SendData("Content-ID: <TNMSBACKGROUNDSOUND>" & vbCrLf)
                     SendData(vbCrLf)
-                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(strBgSd)))
+                    SendData(Convert.ToBase64String(IO.File.ReadAllBytes(strBgSd), Base64FormattingOptions.InsertLineBreaks))
                     SendData(vbCrLf)
                 End If
                 RaiseEvent Progress(12, "Sending the attachments...")
@@ -632,7 +636,7 @@ Public Class SMTP
                         SendData("Content-Type: application/octet-stream; name=""=?UTF-8?B?" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(attachment.Name)) & "?=""" & vbCrLf)
                         SendData("Content-Transfer-Encoding: base64" & vbCrLf)
                         SendData("Content-Disposition: attachment; filename=""=?UTF-8?B?" & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(attachment.Name)) & "?=""" & vbCrLf & vbCrLf)
-                        SendData(Convert.ToBase64String(IO.File.ReadAllBytes(attachment.FullName)))
+                        SendData(Convert.ToBase64String(IO.File.ReadAllBytes(attachment.FullName), Base64FormattingOptions.InsertLineBreaks))
                         SendData(vbCrLf)
                     Next
                 End If
@@ -689,9 +693,8 @@ Public Class SMTP
                 Return False
             End If
             RaiseEvent Progress(1, "Authenticating the logon information...")
-            ' Without SMTPUser only EHLO is sent, and both STARTTLS and AUTH LOGIN are skipped
-            ' in every mode.
-            If SMTPUser.Length > 0 Then
+            ' Without SMTPUser AUTH LOGIN is skipped, and outside TLS mode only EHLO is sent.
+            If SMTPUser.Length > 0 Or Protocol = SecureProtocol.TLS Then
                 SendData("EHLO " & SMTPServer & vbCrLf)
                 strSMTPS1 = ReceiveData()
                 If Strings.Left(strSMTPS1, 1) <> "2" Then
@@ -708,29 +711,32 @@ Public Class SMTP
                     ' Once the server accepts STARTTLS, the existing TCP stream is wrapped and
                     ' the handshake is run. From then on SendData and ReceiveData go through
                     ' _sslStream because it is authenticated. The server discards its earlier
-                    ' capabilities, so EHLO is sent again; its reply is read but not checked.
+                    ' capabilities, so EHLO is sent again; with a user its reply is read but not
+                    ' checked, without one it is the reply checked after the branch.
                     _sslStream = New SslStream(_tcp.GetStream(), False, AddressOf ValidateServerCertificate)
                     _sslStream.AuthenticateAsClient(SMTPServer)
                     SendData("EHLO " & SMTPServer & vbCrLf)
-                    ReceiveData()
+                    If SMTPUser.Length > 0 Then ReceiveData()
                 End If
-                ' The server prompts with 334, answered first by the user name and then by the
-                ' password. Each is sent as base64 of its UTF-8 bytes on its own line. A 2xx
-                ' or 3xx reply counts as accepted at each step, and the final answer is read
-                ' after the branch.
-                SendData("AUTH LOGIN" & vbCrLf)
-                strSMTPS1 = ReceiveData()
-                If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & strSMTPS1)
-                    Return False
+                If SMTPUser.Length > 0 Then
+                    ' The server prompts with 334, answered first by the user name and then by the
+                    ' password. Each is sent as base64 of its UTF-8 bytes on its own line. A 2xx
+                    ' or 3xx reply counts as accepted at each step, and the final answer is read
+                    ' after the branch.
+                    SendData("AUTH LOGIN" & vbCrLf)
+                    strSMTPS1 = ReceiveData()
+                    If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & strSMTPS1)
+                        Return False
+                    End If
+                    SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPUser)) & vbCrLf)
+                    strSMTPS1 = ReceiveData()
+                    If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & strSMTPS1)
+                        Return False
+                    End If
+                    SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & vbCrLf)
                 End If
-                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPUser)) & vbCrLf)
-                strSMTPS1 = ReceiveData()
-                If Strings.Left(strSMTPS1, 1) <> "2" And Strings.Left(strSMTPS1, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & strSMTPS1)
-                    Return False
-                End If
-                SendData(Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & vbCrLf)
             Else
                 SendData("EHLO " & SMTPServer & vbCrLf)
             End If

@@ -121,7 +121,7 @@ Public Class SMTPTests
         Dim mail As ReceivedMail = Assert.Single(_store.Received)
         Assert.Equal({"bob@example.com", "carol@example.com", "dave@example.com"}, mail.Recipients)
         Assert.DoesNotContain("dave@", mail.Data)
-        Assert.Contains("Date: " & Now.ToString("ddd, d MMM yyyy ", Globalization.CultureInfo.InvariantCulture), mail.Data)
+        Assert.Matches("Date: " & Now.ToString("ddd, d MMM yyyy ", Globalization.CultureInfo.InvariantCulture) & "\d\d:\d\d:\d\d " & Regex.Escape(Now.ToString("zzz").Replace(":", "")) & vbCrLf, mail.Data)
         Dim message As MimeMessage = Parse(mail)
         Assert.Equal("Zoë Ålund", message.From.Mailboxes.Single().Name)
         Assert.Equal("Grüße", message.Subject)
@@ -140,12 +140,13 @@ Public Class SMTPTests
     End Sub
 
     <Theory>
-    <InlineData(SecureProtocol.SSL, 1)>
-    <InlineData(SecureProtocol.TLS, 2)>
-    Public Sub SendMsg_SecureProtocol_LogsOnAndSends(ByVal protocol As SecureProtocol, ByVal portIndex As Integer)
+    <InlineData(SecureProtocol.SSL, 1, "alice")>
+    <InlineData(SecureProtocol.TLS, 2, "alice")>
+    <InlineData(SecureProtocol.TLS, 2, "")>
+    Public Sub SendMsg_SecureProtocol_LogsOnAndSendsEncrypted(ByVal protocol As SecureProtocol, ByVal portIndex As Integer, ByVal user As String)
         Dim ports As Integer() = StartServer("alice", "secret")
-        Assert.True(Send(NewSMTP(protocol, "alice", "secret"), "localhost", ports(portIndex), NewMessage()), String.Join(vbLf, _errors))
-        Assert.Single(_store.Received)
+        Assert.True(Send(NewSMTP(protocol, user, "secret"), "localhost", ports(portIndex), NewMessage()), String.Join(vbLf, _errors))
+        Assert.True(Assert.Single(_store.Received).Secure)
     End Sub
 
     <Fact>
@@ -163,7 +164,7 @@ Public Class SMTPTests
         Assert.False(smtp.SendMsgOnly(NewMessage()))
         smtp.QuitSession()
         smtp.Disconnect()
-        Assert.Equal(3, _store.Received.Count)
+        Assert.Equal(3, _store.Received.Select(Function(m) Parse(m).Headers("Message-ID")).Distinct().Count())
         Assert.Contains(_errors, Function(e) e.StartsWith("Error occurred after sent MAIL FROM command: 5"))
     End Sub
 
@@ -175,12 +176,12 @@ Public Class SMTPTests
         Dim sound As String = WriteFile("sound.wav", 3)
         Dim tmm As TMailMessage = NewMessage()
         tmm.IsBodyHtml = True
-        tmm.Body = "<html><body background=""" & background & """><img src=""http://example.com/a.png""><img src=""" & picture & """><bgsound src=""" & sound & """></body></html>"
+        tmm.Body = "<html><body background=""" & background & """><img src=""http://example.com/a.png""><img src=""https://example.com/b.png""><img src=""" & picture & """><bgsound src=""" & sound & """></body></html>"
         Dim body As String = tmm.Body
         Assert.True(Send(NewSMTP(), "127.0.0.1", port, tmm), String.Join(vbLf, _errors))
         Assert.Equal(body, tmm.Body)
         Dim message As MimeMessage = Parse(Assert.Single(_store.Received))
-        Assert.Equal("<html><body background=cid:TNMSBACKGROUNDPICTURE><img src=""http://example.com/a.png""><img src=cid:TNMSINNERRESOURCES00><bgsound src=cid:TNMSBACKGROUNDSOUND></body></html>", message.HtmlBody)
+        Assert.Equal("<html><body background=cid:TNMSBACKGROUNDPICTURE><img src=""http://example.com/a.png""><img src=""https://example.com/b.png""><img src=cid:TNMSINNERRESOURCES00><bgsound src=cid:TNMSBACKGROUNDSOUND></body></html>", message.HtmlBody)
         For Each file As (Path As String, ContentId As String) In {(picture, "TNMSINNERRESOURCES00"), (background, "TNMSBACKGROUNDPICTURE"), (sound, "TNMSBACKGROUNDSOUND")}
             Dim part As MimePart = message.BodyParts.OfType(Of MimePart).Single(Function(p) p.ContentId = file.ContentId)
             Assert.Equal(IO.File.ReadAllBytes(file.Path), PartBytes(part))
@@ -192,8 +193,11 @@ Public Class SMTPTests
         Dim port As Integer = StartServer()(0)
         Dim tmm As TMailMessage = NewMessage()
         tmm.Attachments = New List(Of IO.FileInfo) From {New IO.FileInfo(WriteFile("report.txt", 4)), New IO.FileInfo(WriteFile("Übersicht.bin", 5))}
+        IO.File.WriteAllBytes(tmm.Attachments(0).FullName, New Byte(2000) {})
         Assert.True(Send(NewSMTP(), "127.0.0.1", port, tmm), String.Join(vbLf, _errors))
-        Dim attachments As MimePart() = Parse(Assert.Single(_store.Received)).Attachments.OfType(Of MimePart).ToArray()
+        Dim mail As ReceivedMail = Assert.Single(_store.Received)
+        Assert.All(mail.Data.Split(vbCrLf), Sub(line) Assert.InRange(line.Length, 0, 998))
+        Dim attachments As MimePart() = Parse(mail).Attachments.OfType(Of MimePart).ToArray()
         Assert.Equal({"report.txt", "Übersicht.bin"}, attachments.Select(Function(a) a.FileName))
         For Each attachment As MimePart In attachments
             Assert.Equal(IO.File.ReadAllBytes(IO.Path.Combine(_files, attachment.FileName)), PartBytes(attachment))

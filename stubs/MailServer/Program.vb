@@ -12,6 +12,7 @@ Public Class ReceivedMail
     Property From() As String
     Property Recipients() As New List(Of String)
     Property Data() As String
+    Property Secure() As Boolean
 End Class
 
 ''' <summary>
@@ -23,7 +24,7 @@ Public Class PrintingMessageStore
     ReadOnly Property Received() As New ConcurrentQueue(Of ReceivedMail)
 
     Public Overrides Function SaveAsync(ByVal context As ISessionContext, ByVal transaction As IMessageTransaction, ByVal buffer As ReadOnlySequence(Of Byte), ByVal cancellationToken As CancellationToken) As Task(Of SmtpResponse)
-        Dim mail As New ReceivedMail With {.From = transaction.From.AsAddress(), .Data = Text.Encoding.UTF8.GetString(buffer.ToArray())}
+        Dim mail As New ReceivedMail With {.From = transaction.From.AsAddress(), .Data = Text.Encoding.UTF8.GetString(buffer.ToArray()), .Secure = context.Pipe.IsSecure}
         Console.WriteLine("MAIL FROM: " & mail.From)
         For Each mailbox As IMailbox In transaction.To
             mail.Recipients.Add(mailbox.AsAddress())
