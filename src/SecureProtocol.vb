@@ -6,6 +6,6 @@ Public Enum SecureProtocol
     None = 0
     ''' <summary>TLS negotiated right after the TCP connect.</summary>
     SSL
-    ''' <summary>STARTTLS after EHLO when a user logs on.</summary>
+    ''' <summary>STARTTLS after EHLO, with or without a user.</summary>
     TLS
 End Enum
