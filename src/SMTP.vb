@@ -746,11 +746,11 @@ Public Class SMTP
                 RaiseEvent ErrorOccurred("Error occurred after logged in: " & strSMTPS1)
                 Return False
             End If
-            Dim bTemp As Boolean = SendMsgOnly(tmm)
+            Dim bSent As Boolean = SendMsgOnly(tmm)
             ' QUIT is sent whether or not the message went through. The connection itself is
             ' left open for Disconnect.
             QuitSession()
-            If bTemp Then
+            If bSent Then
                 Return True
             End If
         Catch ex As Exception
